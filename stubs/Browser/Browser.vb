@@ -1,0 +1,48 @@
+' Stand-in for the browser, which starts the host and talks to it over its stdin and stdout. Each
+' line typed on stdin goes to the host as one message holding that line as a JSON string; each
+' message from the host is printed on one line. When stdin ends, the host's stdin is closed.
+
+Module Browser
+    Sub Main()
+        Dim host As New Process()
+        host.StartInfo = New ProcessStartInfo(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "CTMsgHostEdge.exe")) With {
+            .UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True}
+        host.Start()
+        Dim reader As New Thread(Sub() PrintMessages(host.StandardOutput.BaseStream))
+        reader.Start()
+
+        Dim hostIn As IO.Stream = host.StandardInput.BaseStream
+        Dim line As String = Console.ReadLine()
+        While line IsNot Nothing
+            Dim body As Byte() = Text.Encoding.UTF8.GetBytes(Newtonsoft.Json.JsonConvert.ToString(line))
+            hostIn.Write(BitConverter.GetBytes(body.Length), 0, 4)
+            hostIn.Write(body, 0, body.Length)
+            hostIn.Flush()
+            ' The host reads each message through a new reader, so messages go one at a time.
+            Thread.Sleep(300)
+            line = Console.ReadLine()
+        End While
+        hostIn.Close()
+        host.WaitForExit()
+        reader.Join()
+    End Sub
+
+    Private Sub PrintMessages(output As IO.Stream)
+        Dim lengthBytes(3) As Byte
+        While ReadFully(output, lengthBytes)
+            Dim body(BitConverter.ToInt32(lengthBytes, 0) - 1) As Byte
+            If Not ReadFully(output, body) Then Exit While
+            Console.WriteLine(Text.Encoding.UTF8.GetString(body))
+        End While
+    End Sub
+
+    Private Function ReadFully(stream As IO.Stream, buffer As Byte()) As Boolean
+        Dim offset As Integer = 0
+        While offset < buffer.Length
+            Dim count As Integer = stream.Read(buffer, offset, buffer.Length - offset)
+            If count = 0 Then Return False
+            offset += count
+        End While
+        Return True
+    End Function
+End Module

@@ -448,7 +448,7 @@ Module CTMsgHostChromeModule
             ' 2 and diff is -1. The window ends at or before its start, and 05:00 is before 06:00,
             ' so diff stays -1. That gives Tuesday 22:00 to Tuesday 06:00. The end then moves to
             ' Wednesday 06:00, and tn falls inside the window.
-            Dim diff As Integer = wd - tn.DayOfWeek ' Get difference between current day of the week and allowed weekday
+            Dim diff As Integer = If(wd - tn.DayOfWeek = 6, -1, wd - tn.DayOfWeek) ' Get difference between current day of the week and allowed weekday; on Sunday, Saturday is yesterday
             If diff < 0 Then ' If weekday is behind current day....
                 ' Keeps yesterday's overnight window, the only past occurrence that can still
                 ' contain tn. At Wednesday 10:00 in the example, 10:00 is after 06:00, so diff

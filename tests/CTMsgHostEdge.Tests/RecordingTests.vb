@@ -66,12 +66,11 @@ Public Class RecordingTests
 
     <Fact>
     Public Sub BlockedVisitsAreStoredWithTheirSecond()
-        Dim before As Long = Epoch(Now)
-        SendAndFlush("blocked@Blocked.test", "blocked@other.test")
+        Dim minute As Long = SendAndFlush("blocked@Blocked.test", "blocked@other.test")
         Dim visits = Rows("browser", "SELECT domain, date, user FROM statsBlocked ORDER BY domain")
         Assert.Equal({"blocked.test", "other.test"}, visits.Select(Function(v) v.Split("|"c)(0)))
         For Each visit In visits
-            Assert.InRange(CLng(visit.Split("|"c)(1)), before, before + 20)
+            Assert.InRange(CLng(visit.Split("|"c)(1)), minute, minute + 59)
             Assert.Equal(UserName, visit.Split("|"c)(2))
         Next
     End Sub

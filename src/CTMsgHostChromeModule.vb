@@ -52,6 +52,11 @@ Module CTMsgHostChromeModule
     ''' </summary>
     Dim blocked As New Dictionary(Of String, List(Of String))
     ''' <summary>
+    ''' Held by the stdin loop while it adds to the dictionaries above, and by WriteStatsToDatabase
+    ''' on the timer thread while it copies and clears them.
+    ''' </summary>
+    Dim statsLock As New Object
+    ''' <summary>
     ''' Last observed write time of the settings database file. Any change forces LoadSettings and a
     ''' resend on the next timer tick. The initial default value guarantees a refresh on the first
     ''' tick.
@@ -135,44 +140,54 @@ Module CTMsgHostChromeModule
                             ' Stored dates and query bounds all use this same local-time count, so
                             ' they stay comparable.
                             Dim time As String = New Date(Now.Year, Now.Month, Now.Day, Now.Hour, Now.Minute, Now.Second).Subtract(New Date(1970, 1, 1)).TotalSeconds.ToString("F0")
-                            If blocked.ContainsKey(domain) Then
-                                blocked(domain).Add(time)
-                            Else
-                                blocked.Add(domain, ({time}).ToList)
-                            End If
+                            SyncLock statsLock
+                                If blocked.ContainsKey(domain) Then
+                                    blocked(domain).Add(time)
+                                Else
+                                    blocked.Add(domain, ({time}).ToList)
+                                End If
+                            End SyncLock
                         ElseIf stringValue.StartsWith("stats@") Then
                             ' Everything after the first "@" up to the next one is the key;
                             ' anything after a second "@" is dropped. The key is lowercased, so
                             ' differently cased reports share one counter.
                             Dim key As String = Split(stringValue, "@")(1).ToLowerInvariant()
-                            If stats.ContainsKey(key) Then
-                                ' Each report counts as two seconds of use. WriteStatsToDatabase
-                                ' adds the total to the row for the minute when it flushes.
-                                stats(key) = stats(key) + 2
-                            Else
-                                stats.Add(key, 2)
-                            End If
+                            SyncLock statsLock
+                                If stats.ContainsKey(key) Then
+                                    ' Each report counts as two seconds of use. WriteStatsToDatabase
+                                    ' adds the total to the row for the minute when it flushes.
+                                    stats(key) = stats(key) + 2
+                                Else
+                                    stats.Add(key, 2)
+                                End If
+                            End SyncLock
                         ElseIf stringValue.StartsWith("strictStats@") Then
                             Dim key As String = Split(stringValue, "@")(1).ToLowerInvariant()
-                            If statsStrict.ContainsKey(key) Then
-                                statsStrict(key) = statsStrict(key) + 2
-                            Else
-                                statsStrict.Add(key, 2)
-                            End If
+                            SyncLock statsLock
+                                If statsStrict.ContainsKey(key) Then
+                                    statsStrict(key) = statsStrict(key) + 2
+                                Else
+                                    statsStrict.Add(key, 2)
+                                End If
+                            End SyncLock
                         ElseIf stringValue.StartsWith("titleStats@") Then
                             Dim key As String = Split(stringValue, "@")(1).ToLowerInvariant()
-                            If statsTitle.ContainsKey(key) Then
-                                statsTitle(key) = statsTitle(key) + 2
-                            Else
-                                statsTitle.Add(key, 2)
-                            End If
+                            SyncLock statsLock
+                                If statsTitle.ContainsKey(key) Then
+                                    statsTitle(key) = statsTitle(key) + 2
+                                Else
+                                    statsTitle.Add(key, 2)
+                                End If
+                            End SyncLock
                         ElseIf stringValue.StartsWith("titleStrictStats@") Then
                             Dim key As String = Split(stringValue, "@")(1).ToLowerInvariant()
-                            If statsTitleStrict.ContainsKey(key) Then
-                                statsTitleStrict(key) = statsTitleStrict(key) + 2
-                            Else
-                                statsTitleStrict.Add(key, 2)
-                            End If
+                            SyncLock statsLock
+                                If statsTitleStrict.ContainsKey(key) Then
+                                    statsTitleStrict(key) = statsTitleStrict(key) + 2
+                                Else
+                                    statsTitleStrict.Add(key, 2)
+                                End If
+                            End SyncLock
                         ElseIf stringValue.StartsWith("open-blocker") Then
                             ' These checks use StartsWith, so their order decides which one wins.
                             ' None of the prefixes here is a prefix of a later one, so each
@@ -236,15 +251,18 @@ Module CTMsgHostChromeModule
 
     ''' <summary>
     ''' Elapsed fires on a thread-pool thread. UpdateBrowserString therefore runs alongside the
-    ''' stdin loop in Main, and both use the same dictionaries, connections and browserString.
-    ''' AutoReset keeps it firing every 1000 ms until EndGracefully stops it.
+    ''' stdin loop in Main, which shares the usage dictionaries with it under statsLock. A tick
+    ''' waits for the one before it to finish, so rebuilds and sends never overlap. AutoReset
+    ''' keeps it firing every 1000 ms until EndGracefully stops it.
     ''' </summary>
     Private Sub StartTimers()
         Try
             updateBrowserStringTimer.Interval = 1000
             updateBrowserStringTimer.AutoReset = True
             AddHandler updateBrowserStringTimer.Elapsed, Sub(sender As Object, e As Timers.ElapsedEventArgs)
-                                                             UpdateBrowserString()
+                                                             SyncLock updateBrowserStringTimer
+                                                                 UpdateBrowserString()
+                                                             End SyncLock
                                                          End Sub
             updateBrowserStringTimer.Start()
         Catch ex As Exception
@@ -1296,6 +1314,7 @@ Module CTMsgHostChromeModule
                             goodseconds(key) = 60
                         End If
                     End While
+                    reader.Close()
                 Next
                 For Each exception As String In exceptionList
                     Dim webItem As String = exception.Replace("%", "\%").Replace("*", "%").Replace("'", "''")
@@ -1312,6 +1331,7 @@ Module CTMsgHostChromeModule
                             End If
                         End If
                     End While
+                    reader.Close()
                 Next
                 ' "file:" matches the full lowercased path or just the part after the last "/".
                 ' "win10:" matches names under the WindowsApps or SystemApps folders. "folder:"
@@ -1347,6 +1367,7 @@ Module CTMsgHostChromeModule
                                 goodseconds(key) = 60
                             End If
                         End While
+                        reader.Close()
                     End If
                 Next
                 ' Strict records are totalled in goodseconds2 without capping. Exceptions there
@@ -1366,6 +1387,7 @@ Module CTMsgHostChromeModule
                                 goodseconds2(key) = Convert.ToDouble(reader.Item("SUM(seconds)"))
                             End If
                         End While
+                        reader.Close()
                     Next
                     For Each exception As String In exceptionList
                         Dim webItem As String = exception.Replace("%", "\%").Replace("*", "%").Replace("'", "''")
@@ -1377,6 +1399,7 @@ Module CTMsgHostChromeModule
                                 goodseconds2(key) = goodseconds2(key) - Convert.ToDouble(reader.Item("SUM(seconds)"))
                             End If
                         End While
+                        reader.Close()
                     Next
                     For Each app As String In settings.Blocks(blockId).Apps.Distinct.ToArray
                         Dim appItem As String = app.Replace("%", "\%").Replace("*", "%").Replace("'", "''")
@@ -1405,6 +1428,7 @@ Module CTMsgHostChromeModule
                                     goodseconds2(key) = Convert.ToDouble(reader.Item("SUM(seconds)"))
                                 End If
                             End While
+                            reader.Close()
                         End If
                     Next
                     For Each entry In goodseconds2
@@ -1465,6 +1489,7 @@ Module CTMsgHostChromeModule
                         goodseconds(key) = 60
                     End If
                 End While
+                reader.Close()
             Else
 
                 For Each web As String In settings.Blocks(blockId).Web.Distinct.ToArray
@@ -1493,6 +1518,7 @@ Module CTMsgHostChromeModule
                             goodseconds(key) = 60
                         End If
                     End While
+                    reader.Close()
                 Next
                 For Each exception As String In unifiedExceptionList
                     Dim webItem As String = exception.Replace("%", "\%").Replace("*", "%").Replace("'", "''")
@@ -1506,6 +1532,7 @@ Module CTMsgHostChromeModule
                             End If
                         End If
                     End While
+                    reader.Close()
                 Next
                 For Each app As String In settings.Blocks(blockId).Apps.Distinct.ToArray
                     Dim appItem As String = app.Replace("%", "\%").Replace("*", "%").Replace("'", "''")
@@ -1537,6 +1564,7 @@ Module CTMsgHostChromeModule
                                 goodseconds(key) = 60
                             End If
                         End While
+                        reader.Close()
                     End If
                 Next
             End If
@@ -1620,7 +1648,7 @@ Module CTMsgHostChromeModule
     End Sub
 
     ''' <summary>
-    ''' Copies each dictionary and clears the original at once, so reports arriving during the
+    ''' Copies each dictionary and clears the original in statsLock, so reports arriving during the
     ''' writes go into the next batch. Rows are stamped with the start of the previous minute. For
     ''' example, a flush at 10:16:00 stores everything under 10:15:00 in epoch seconds. Blocked
     ''' visits keep their own per-second timestamps instead. Nothing is written or cleared while
@@ -1629,22 +1657,25 @@ Module CTMsgHostChromeModule
     Private Sub WriteStatsToDatabase()
         Try
             If settings IsNot Nothing Then
-                Dim bk As Dictionary(Of String, List(Of String)) = New Dictionary(Of String, List(Of String))(blocked)
-                Dim st As Dictionary(Of String, Integer) = New Dictionary(Of String, Integer)(stats)
-                Dim stT As Dictionary(Of String, Integer) = New Dictionary(Of String, Integer)(statsTitle)
-                Dim ssT As Dictionary(Of String, Integer) = New Dictionary(Of String, Integer)(statsStrict)
-                Dim sstT As Dictionary(Of String, Integer) = New Dictionary(Of String, Integer)(statsTitleStrict)
-                blocked.Clear()
-                stats.Clear()
-                statsTitle.Clear()
-                statsStrict.Clear()
-                statsTitleStrict.Clear()
+                Dim bk As Dictionary(Of String, List(Of String))
+                Dim st, stT, ssT, sstT As Dictionary(Of String, Integer)
+                SyncLock statsLock
+                    bk = New Dictionary(Of String, List(Of String))(blocked)
+                    st = New Dictionary(Of String, Integer)(stats)
+                    stT = New Dictionary(Of String, Integer)(statsTitle)
+                    ssT = New Dictionary(Of String, Integer)(statsStrict)
+                    sstT = New Dictionary(Of String, Integer)(statsTitleStrict)
+                    blocked.Clear()
+                    stats.Clear()
+                    statsTitle.Clear()
+                    statsStrict.Clear()
+                    statsTitleStrict.Clear()
+                End SyncLock
                 Dim cd As DateTime = New Date(Now.Year, Now.Month, Now.Day, Now.Hour, Now.Minute, 0)
                 Dim dd As TimeSpan = cd.Subtract(New Date(1970, 1, 1))
                 Dim currentTime As String = (dd.TotalSeconds - 60).ToString("F0")
-                ' Apostrophes are removed from the user name here, while the usage queries double
-                ' them instead.
-                Dim currentUser As String = System.Environment.UserName.Replace("'", "")
+                ' Stored as it is, apostrophes included, as the usage queries look it up.
+                Dim currentUser As String = System.Environment.UserName
                 For Each kvp In bk
                     For Each item In kvp.Value
                         ' INSERT OR IGNORE skips a visit if the table rejects it as a duplicate
@@ -1726,10 +1757,11 @@ Module CTMsgHostChromeModule
     End Sub
 
     ''' <summary>
-    ''' Reads the 4-byte length prefix in native byte order, then up to that many characters through
-    ''' a StreamReader. It returns "" when no length bytes arrive, meaning stdin has closed. A
-    ''' length of 2048 or more, a zero length, a read that returns nothing, or any exception gives
-    ''' "error" instead, and Main ignores such a message.
+    ''' Reads the 4-byte length prefix in native byte order, then exactly that many bytes of UTF-8,
+    ''' so nothing of the next message is taken. It returns "" when no length bytes arrive, meaning
+    ''' stdin has closed. A length of 2048 or more (its body is read and dropped), a zero length, a
+    ''' read that returns nothing, or any exception gives "error" instead, and Main ignores such a
+    ''' message.
     ''' </summary>
     Private Function Read() As String
         Try
@@ -1740,13 +1772,15 @@ Module CTMsgHostChromeModule
             If stdin.Read(lengthBytes, 0, 4) > 0 Then
                 length = BitConverter.ToInt32(lengthBytes, 0)
 
-                If length < 2048 Then
-                    Dim buffer(length - 1) As Char
-                    Using sr As New StreamReader(stdin)
-                        If sr.Read(buffer, 0, buffer.Length) > 0 Then
-                            Return New String(buffer)
-                        End If
-                    End Using
+                Dim buffer(length - 1) As Byte
+                Dim count As Integer = 0
+                Dim lastCount As Integer = 1
+                While count < length AndAlso lastCount > 0
+                    lastCount = stdin.Read(buffer, count, length - count)
+                    count += lastCount
+                End While
+                If length < 2048 AndAlso count > 0 Then
+                    Return Encoding.UTF8.GetString(buffer, 0, count)
                 End If
             Else
                 Return ""

@@ -18,8 +18,6 @@ Module Browser
             hostIn.Write(BitConverter.GetBytes(body.Length), 0, 4)
             hostIn.Write(body, 0, body.Length)
             hostIn.Flush()
-            ' The host reads each message through a new reader, so messages go one at a time.
-            Thread.Sleep(300)
             line = Console.ReadLine()
         End While
         hostIn.Close()

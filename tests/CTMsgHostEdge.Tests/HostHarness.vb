@@ -47,18 +47,17 @@ Public Class HostProcess
     End Function
 
     ''' <summary>
-    ''' Sends one message and pauses, as a browser does between messages.
+    ''' Sends the messages in one write and pauses, as a browser does between messages.
     ''' </summary>
-    Public Sub SendRaw(body As Byte())
-        Dim input As Stream = Process.StandardInput.BaseStream
-        input.Write(BitConverter.GetBytes(body.Length), 0, 4)
-        input.Write(body, 0, body.Length)
-        input.Flush()
+    Public Sub SendRaw(ParamArray bodies As Byte()())
+        Dim data As Byte() = bodies.SelectMany(Function(body) BitConverter.GetBytes(body.Length).Concat(body)).ToArray()
+        Process.StandardInput.BaseStream.Write(data, 0, data.Length)
+        Process.StandardInput.BaseStream.Flush()
         Thread.Sleep(300)
     End Sub
 
-    Public Sub Send(payload As String)
-        SendRaw(Text.Encoding.UTF8.GetBytes(JsonConvert.ToString(payload)))
+    Public Sub Send(ParamArray payloads As String())
+        SendRaw(payloads.Select(Function(payload) Text.Encoding.UTF8.GetBytes(JsonConvert.ToString(payload))).ToArray())
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose

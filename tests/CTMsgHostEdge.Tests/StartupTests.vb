@@ -77,18 +77,19 @@ Public Class StartupTests
         File.Delete(commandLog)
         Using host As New HostProcess()
             Assert.NotNull(host.NextMessage())
-            host.SendRaw({})
+            host.SendRaw(New Byte() {})
             host.SendRaw(Text.Encoding.UTF8.GetBytes("no-quotes"))
             host.SendRaw(Text.Encoding.UTF8.GetBytes(JsonConvert.ToString(New String("a"c, 2046))))
             Thread.Sleep(1000)
             Assert.False(host.Process.HasExited)
-            host.Send("pause")
+            ' Back to back in one write: an oversized message, a name with multibyte characters.
+            host.Send(New String("a"c, 2047), "start-block@Büro", "pause")
             Dim waited As Integer = 0
-            While Not File.Exists(commandLog) AndAlso waited < 100
+            While (Not File.Exists(commandLog) OrElse File.ReadAllLines(commandLog).Length < 2) AndAlso waited < 100
                 Thread.Sleep(100)
                 waited += 1
             End While
-            Assert.Equal("-pause" & vbTab & "CTMsgHostOrServiceHubHelper" & vbTab & "start" & vbLf, File.ReadAllText(commandLog))
+            Assert.Equal({"-pause" & vbTab & "CTMsgHostOrServiceHubHelper" & vbTab & "start", "-start" & vbTab & "Büro"}, File.ReadAllLines(commandLog).OrderBy(Function(l) l))
             host.Process.StandardInput.Close()
             Assert.True(host.Process.WaitForExit(5000))
         End Using

@@ -1772,15 +1772,11 @@ Module CTMsgHostChromeModule
             If stdin.Read(lengthBytes, 0, 4) > 0 Then
                 length = BitConverter.ToInt32(lengthBytes, 0)
 
-                Dim buffer(length - 1) As Byte
-                Dim count As Integer = 0
-                Dim lastCount As Integer = 1
-                While count < length AndAlso lastCount > 0
-                    lastCount = stdin.Read(buffer, count, length - count)
-                    count += lastCount
-                End While
-                If length < 2048 AndAlso count > 0 Then
-                    Return Encoding.UTF8.GetString(buffer, 0, count)
+                ' ReadBytes reads no further than length, and stops early only when stdin closes.
+                ' The reader is not disposed, as that would close stdin.
+                Dim buffer As Byte() = New BinaryReader(stdin).ReadBytes(length)
+                If length < 2048 AndAlso buffer.Length > 0 Then
+                    Return Encoding.UTF8.GetString(buffer)
                 End If
             Else
                 Return ""

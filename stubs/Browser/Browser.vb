@@ -26,21 +26,15 @@ Module Browser
     End Sub
 
     Private Sub PrintMessages(output As IO.Stream)
-        Dim lengthBytes(3) As Byte
-        While ReadFully(output, lengthBytes)
-            Dim body(BitConverter.ToInt32(lengthBytes, 0) - 1) As Byte
-            If Not ReadFully(output, body) Then Exit While
+        ' ReadBytes gives fewer bytes than asked for only when the host has closed its end.
+        Dim reader As New IO.BinaryReader(output)
+        Dim lengthBytes As Byte() = reader.ReadBytes(4)
+        While lengthBytes.Length = 4
+            Dim length As Integer = BitConverter.ToInt32(lengthBytes, 0)
+            Dim body As Byte() = reader.ReadBytes(length)
+            If body.Length < length Then Exit While
             Console.WriteLine(Text.Encoding.UTF8.GetString(body))
+            lengthBytes = reader.ReadBytes(4)
         End While
     End Sub
-
-    Private Function ReadFully(stream As IO.Stream, buffer As Byte()) As Boolean
-        Dim offset As Integer = 0
-        While offset < buffer.Length
-            Dim count As Integer = stream.Read(buffer, offset, buffer.Length - offset)
-            If count = 0 Then Return False
-            offset += count
-        End While
-        Return True
-    End Function
 End Module

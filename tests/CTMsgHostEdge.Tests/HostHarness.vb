@@ -17,25 +17,18 @@ Public Class HostProcess
     End Sub
 
     Private Sub ReadMessages()
-        Dim output As Stream = Process.StandardOutput.BaseStream
-        Dim lengthBytes(3) As Byte
-        While ReadFully(output, lengthBytes)
-            Dim body(BitConverter.ToInt32(lengthBytes, 0) - 1) As Byte
-            If Not ReadFully(output, body) Then Exit While
+        ' ReadBytes gives fewer bytes than asked for only when the host has closed its end.
+        Dim output As New BinaryReader(Process.StandardOutput.BaseStream)
+        Dim lengthBytes As Byte() = output.ReadBytes(4)
+        While lengthBytes.Length = 4
+            Dim length As Integer = BitConverter.ToInt32(lengthBytes, 0)
+            Dim body As Byte() = output.ReadBytes(length)
+            If body.Length < length Then Exit While
             messages.Add(Text.Encoding.UTF8.GetString(body))
+            lengthBytes = output.ReadBytes(4)
         End While
         messages.CompleteAdding()
     End Sub
-
-    Private Shared Function ReadFully(stream As Stream, buffer As Byte()) As Boolean
-        Dim offset As Integer = 0
-        While offset < buffer.Length
-            Dim count As Integer = stream.Read(buffer, offset, buffer.Length - offset)
-            If count = 0 Then Return False
-            offset += count
-        End While
-        Return True
-    End Function
 
     ''' <summary>
     ''' The next message from the host, or Nothing when none comes within the time.

@@ -565,13 +565,13 @@ Module CTMsgHostChromeModule
                             Dim unblockTimeStart As DateTime = New Date(Integer.Parse(startTimeParts(0)), Integer.Parse(startTimeParts(1)), Integer.Parse(startTimeParts(2)), Integer.Parse(startTimeParts(3)), Integer.Parse(startTimeParts(4)), 0, 0)
                             Dim scheduleTimeStart As DateTime = Nothing
                             Dim unblockTimeEnd As DateTime = Nothing
-                            Dim timeOfDayEnd As DateTime = Nothing
+                            Dim pomodoroStart As DateTime = Nothing
                             ' PomodoroTime uses the same five-part format. When it is empty,
-                            ' timeOfDayEnd stays Nothing (DateTime.MinValue), and the cycle branch
+                            ' pomodoroStart stays Nothing (DateTime.MinValue), and the cycle branch
                             ' below then ignores it.
                             If block.Value.PomodoroTime <> "" Then
                                 Dim pomodoroTimeParts As String() = Split(block.Value.PomodoroTime, ",")
-                                timeOfDayEnd = New Date(Integer.Parse(pomodoroTimeParts(0)), Integer.Parse(pomodoroTimeParts(1)), Integer.Parse(pomodoroTimeParts(2)), Integer.Parse(pomodoroTimeParts(3)), Integer.Parse(pomodoroTimeParts(4)), 0, 0)
+                                pomodoroStart = New Date(Integer.Parse(pomodoroTimeParts(0)), Integer.Parse(pomodoroTimeParts(1)), Integer.Parse(pomodoroTimeParts(2)), Integer.Parse(pomodoroTimeParts(3)), Integer.Parse(pomodoroTimeParts(4)), 0, 0)
                             End If
                             Dim randomText As Object = Nothing
                             Dim breakUsage As Object = Nothing
@@ -665,7 +665,7 @@ Module CTMsgHostChromeModule
                                 ' that moment is in the future. Fewer than ten parts makes the
                                 ' indexing throw, which ends the whole rebuild in the Catch below.
                                 Dim lockInfoParts As String() = Split(block.Value.Lock.Substring(block.Value.Lock.IndexOf(",") + 1), ",")
-                                Dim lockLength As String = lockInfoParts(3)
+                                Dim lockState As String = lockInfoParts(3)
                                 Dim lockReductionYear As String = lockInfoParts(4)
                                 Dim lockReductionMonth As String = lockInfoParts(5)
                                 Dim lockReductionDay As String = lockInfoParts(6)
@@ -684,7 +684,7 @@ Module CTMsgHostChromeModule
                                 Integer.TryParse(lockReductionHour, lockReductionHourInt)
                                 Integer.TryParse(lockReductionMinute, lockReductionMinuteInt)
                                 Integer.TryParse(lockReductionSeconds, lockReductionSecondsInt)
-                                If lockLength = "delay" Then
+                                If lockState = "delay" Then
                                     Dim breakTime As DateTime = New Date(lockReductionYearInt, lockReductionMonthInt, lockReductionDayInt, lockReductionHourInt, lockReductionMinuteInt, lockReductionSecondsInt, 0)
                                     If breakTime > Now Then
                                         obj.LockTimeLeft = Convert.ToInt32(Math.Floor(breakTime.Subtract(Now).TotalMinutes)).ToString()
@@ -701,16 +701,16 @@ Module CTMsgHostChromeModule
                                 End If
                             End If
 
-                            ' Break rules only matter while the block is active. blockFromStart
-                            ' true means the sites are released right now. grantUnlimitedPassword
+                            ' Break rules only matter while the block is active. sitesReleased
+                            ' true means the sites are released right now. useAllowanceLists
                             ' additionally sends them as allowance lists, so the extension can
                             ' keep counting time against them. accumulationStartTime and
                             ' accumulationEndTime bound the usage counted by the rule.
                             If blockingIntervention Then
-                                Dim blockFromStart As Boolean = False
+                                Dim sitesReleased As Boolean = False
                                 Dim accumulationStartTime As DateTime = unblockTimeStart
                                 Dim accumulationEndTime As DateTime = Now
-                                Dim grantUnlimitedPassword As Boolean = False
+                                Dim useAllowanceLists As Boolean = False
                                 ' Format: allowance,length,unit,interval,weekday,hour,minute.
                                 ' Length is in minutes, or in hours when unit is "h". A numeric
                                 ' interval above zero is a rolling window in minutes. Otherwise
@@ -725,19 +725,19 @@ Module CTMsgHostChromeModule
                                     Dim breakHour As String = breakInfoParts(4)
                                     Dim breakMinute As String = breakInfoParts(5)
                                     Dim breakLengthInt As Integer = 0
-                                    Dim breakReductionInt As Integer = 0
+                                    Dim breakIntervalInt As Integer = 0
                                     Integer.TryParse(breakLength, breakLengthInt)
-                                    Integer.TryParse(breakInterval, breakReductionInt)
+                                    Integer.TryParse(breakInterval, breakIntervalInt)
                                     If breakLengthUnit = "h" Then
                                         breakLengthInt = breakLengthInt * 60
                                     End If
-                                    If breakReductionInt > 0 Then
+                                    If breakIntervalInt > 0 Then
                                         ' Rolling window: it counts the last interval minutes, but
                                         ' never before the schedule entry started (for scheduled
                                         ' blocks) or before the block's start time. For example,
                                         ' interval 120 at 15:00 in an entry that started at 14:00
                                         ' counts from 14:00.
-                                        accumulationStartTime = Now.AddMinutes(-breakReductionInt)
+                                        accumulationStartTime = Now.AddMinutes(-breakIntervalInt)
                                         ' A DateTime compared with Nothing is compared with
                                         ' DateTime.MinValue, so this is false for continuous
                                         ' blocks, which never set scheduleTimeStart.
@@ -810,8 +810,8 @@ Module CTMsgHostChromeModule
                                     ' later replaces the lock with "break-usage".
                                     Dim allowance As Integer = breakLengthInt * 60 - GetSecondsSpentOn(block.Key, block.Value.Users, accumulationStartTime, accumulationEndTime)
                                     If allowance > 0 Then
-                                        blockFromStart = True
-                                        grantUnlimitedPassword = True
+                                        sitesReleased = True
+                                        useAllowanceLists = True
                                         If settings.loadSettings.BlockAllowance = "true" Then
                                             breakUsed = True
                                         End If
@@ -886,36 +886,36 @@ Module CTMsgHostChromeModule
                                     ' Break earned, in seconds: complete work periods times the
                                     ' break length. Example: breakLength 25 and breakReduction 5,
                                     ' with 3000 s of work and no break used. That is floor(3000 /
-                                    ' 1500) = 2 periods, so nextBreak = 600 s, sbl = 600 s, and 10
-                                    ' minutes of break remain.
+                                    ' 1500) = 2 periods, so nextBreak = 600 s, breakLeft = 600 s,
+                                    ' and 10 minutes of break remain.
                                     Dim nextBreak As Integer = Convert.ToInt32(Math.Floor((Math.Max(0, totalWorktime - totalBreaktime) / (breakLengthInt * 60))) * breakReductionInt * 60)
-                                    Dim sbl As Integer = 0
+                                    Dim breakLeft As Integer = 0
                                     If nextBreak > totalBreaktime Then
-                                        sbl = nextBreak - totalBreaktime
-                                        sbl = Convert.ToInt32(Math.Ceiling((sbl / 60)))
+                                        breakLeft = nextBreak - totalBreaktime
+                                        breakLeft = Convert.ToInt32(Math.Ceiling((breakLeft / 60)))
                                     Else
-                                        ' Once the earned break is used up, sbl becomes minus the
-                                        ' minutes of work still needed. Example: 3000 s of work
+                                        ' Once the earned break is used up, breakLeft becomes minus
+                                        ' the minutes of work still needed. Example: 3000 s of work
                                         ' and 600 s of break. Net work is 2400 s, earned is 300 s,
                                         ' and the next target is (floor(600 / 300) + 1) × 1500 =
-                                        ' 4500. That gives sbl = -(4500 - 2400) = -2100 s, which
-                                        ' is -35 minutes: work, with 35 minutes to go.
-                                        Dim remainingThingy As Double = ((Math.Floor((CDbl(totalBreaktime) / CDbl(breakReductionInt * 60))) + 1) * (breakLengthInt * 60))
-                                        sbl = -(remainingThingy - Math.Max(0, totalWorktime - totalBreaktime))
-                                        sbl = Convert.ToInt32(Math.Floor((sbl / 60)))
+                                        ' 4500. That gives breakLeft = -(4500 - 2400) = -2100 s,
+                                        ' which is -35 minutes: work, with 35 minutes to go.
+                                        Dim nextWorkTarget As Double = ((Math.Floor((CDbl(totalBreaktime) / CDbl(breakReductionInt * 60))) + 1) * (breakLengthInt * 60))
+                                        breakLeft = -(nextWorkTarget - Math.Max(0, totalWorktime - totalBreaktime))
+                                        breakLeft = Convert.ToInt32(Math.Floor((breakLeft / 60)))
                                     End If
 
-                                    If sbl > 0 Then
-                                        blockFromStart = True
-                                        grantUnlimitedPassword = True
+                                    If breakLeft > 0 Then
+                                        sitesReleased = True
+                                        useAllowanceLists = True
                                         If settings.loadSettings.BlockAllowance = "true" Then
                                             breakUsed = True
                                         End If
                                         obj.PomodoroPeriodState = "break"
-                                        obj.PomodoroPeriodRemaining = Math.Abs(sbl).ToString()
+                                        obj.PomodoroPeriodRemaining = Math.Abs(breakLeft).ToString()
                                     Else
                                         obj.PomodoroPeriodState = "work"
-                                        obj.PomodoroPeriodRemaining = Math.Abs(sbl).ToString()
+                                        obj.PomodoroPeriodRemaining = Math.Abs(breakLeft).ToString()
                                     End If
                                 ElseIf relevantBreak.StartsWith("randomText,") Then
                                     ' Split into at most 13 parts, so anything after the twelfth
@@ -959,7 +959,7 @@ Module CTMsgHostChromeModule
                                         magicSeconds.Add(breakEndSecInt)
 
                                         If Now < breakEnds Then
-                                            blockFromStart = True
+                                            sitesReleased = True
                                             magicSeconds.Add(breakEndSecInt)
                                             obj.Allowance = breakLength
                                             obj.AllowanceRemaining = Convert.ToInt32((breakEnds - Now).TotalSeconds).ToString()
@@ -1009,7 +1009,7 @@ Module CTMsgHostChromeModule
                                         Dim breakStarts As DateTime = breakEnds.AddMinutes(-breakLengthInt)
                                         If breakStarts <= timeNow AndAlso timeNow < breakEnds Then
                                             magicSeconds.Add(breakEndSecInt)
-                                            blockFromStart = True
+                                            sitesReleased = True
                                             obj.Allowance = breakLength
                                             obj.AllowanceRemaining = Convert.ToInt32((breakEnds - Now).TotalSeconds).ToString()
                                         Else
@@ -1031,13 +1031,13 @@ Module CTMsgHostChromeModule
                                     Dim breakHour As String = breakInfoParts(4)
                                     Dim breakMinute As String = breakInfoParts(5)
                                     Dim breakCountInt As Integer = 0
-                                    Dim breakReductionInt As Integer = 0
+                                    Dim breakIntervalInt As Integer = 0
                                     Dim minDownTimeInt As Integer = 0
                                     Integer.TryParse(breakCount, breakCountInt)
-                                    Integer.TryParse(breakInterval, breakReductionInt)
+                                    Integer.TryParse(breakInterval, breakIntervalInt)
                                     Integer.TryParse(minDownTime, minDownTimeInt)
-                                    If breakReductionInt > 0 Then
-                                        accumulationStartTime = Now.AddMinutes(-breakReductionInt)
+                                    If breakIntervalInt > 0 Then
+                                        accumulationStartTime = Now.AddMinutes(-breakIntervalInt)
                                         If scheduleTimeStart <> Nothing Then
                                             If accumulationStartTime < scheduleTimeStart Then
                                                 accumulationStartTime = scheduleTimeStart
@@ -1090,8 +1090,8 @@ Module CTMsgHostChromeModule
 
                                     Dim allowance As Integer = breakCountInt - GetSessionsFor(block.Key, accumulationStartTime, accumulationEndTime, minDownTimeInt)
                                     If allowance > 0 Then
-                                        blockFromStart = True
-                                        grantUnlimitedPassword = True
+                                        sitesReleased = True
+                                        useAllowanceLists = True
                                         If settings.loadSettings.BlockAllowance = "true" Then
                                             breakUsed = True
                                         End If
@@ -1123,8 +1123,8 @@ Module CTMsgHostChromeModule
                                     ' it is break with 60 - 55 = 5 minutes left. With 20 minutes
                                     ' elapsed it is work, with 60 - 10 - 20 = 30 minutes left.
                                     If relevantBreak.Contains(",") Then
-                                        If timeOfDayEnd <> Nothing AndAlso timeOfDayEnd > accumulationStartTime Then
-                                            accumulationStartTime = timeOfDayEnd
+                                        If pomodoroStart <> Nothing AndAlso pomodoroStart > accumulationStartTime Then
+                                            accumulationStartTime = pomodoroStart
                                         End If
 
                                         Dim nowDate As New Date(Now.Year, Now.Month, Now.Day, Now.Hour, Now.Minute, 0, 0)
@@ -1139,7 +1139,7 @@ Module CTMsgHostChromeModule
                                         Dim breakPhasePercentage As Double = Math.Round(totalWork / totalCycle * 100, 4)
 
                                         If currentPhasePercentage >= breakPhasePercentage Then
-                                            blockFromStart = True
+                                            sitesReleased = True
                                             obj.PomodoroPeriodState = "break"
                                             obj.PomodoroPeriodRemaining = (totalCycle - Convert.ToInt32(Math.Floor(elapsedMins Mod totalCycle))).ToString()
                                         Else
@@ -1156,8 +1156,8 @@ Module CTMsgHostChromeModule
                                         Dim allowance As Integer = Integer.Parse(relevantBreak)
                                         Dim allowanceRemaining As Integer = (allowance * 60) - GetSecondsSpentOn(block.Key, block.Value.Users, accumulationStartTime, accumulationEndTime)
                                         If allowanceRemaining > 0 Then
-                                            blockFromStart = True
-                                            grantUnlimitedPassword = True
+                                            sitesReleased = True
+                                            useAllowanceLists = True
                                             If settings.loadSettings.BlockAllowance = "true" Then
                                                 breakUsed = True
                                             End If
@@ -1174,7 +1174,7 @@ Module CTMsgHostChromeModule
                                 ' allowance lists instead. During a break with no allowance
                                 ' tracking (random text, delay or cycle break), nothing is listed,
                                 ' so the block releases everything.
-                                If Not blockFromStart Then
+                                If Not sitesReleased Then
                                     obj.BlockList.AddRange(block.Value.Web)
                                     obj.ExceptionList.AddRange(block.Value.Exceptions)
                                     For Each app In block.Value.Apps
@@ -1182,7 +1182,7 @@ Module CTMsgHostChromeModule
                                             obj.TitleList.Add(app.Substring(app.IndexOf(":") + 1))
                                         End If
                                     Next
-                                ElseIf grantUnlimitedPassword Then
+                                ElseIf useAllowanceLists Then
                                     obj.AllowanceUrlList.AddRange(block.Value.Web)
                                     obj.ExceptionList.AddRange(block.Value.Exceptions)
                                     For Each app In block.Value.Apps
@@ -1275,7 +1275,7 @@ Module CTMsgHostChromeModule
             Else
                 Dim exceptionList As New List(Of String)
                 Dim goodseconds As New Dictionary(Of Double, Double)
-                Dim goodseconds2 As New Dictionary(Of Double, Double)
+                Dim strictSeconds As New Dictionary(Of Double, Double)
                 ' Keeps only the exceptions that relate to some blocked site. Wildcard exceptions
                 ' always count. Otherwise one must be a subdomain or path of the other. Example:
                 ' site "example.com" and exception "mail.example.com/inbox" match the first
@@ -1370,7 +1370,7 @@ Module CTMsgHostChromeModule
                         reader.Close()
                     End If
                 Next
-                ' Strict records are totalled in goodseconds2 without capping. Exceptions there
+                ' Strict records are totalled in strictSeconds without capping. Exceptions there
                 ' may go negative, and the total is merged into each minute and clamped to 0 to
                 ' 60. Example: a minute with 50 normal and 30 strict seconds becomes 60. A minute
                 ' with no normal usage, 10 strict seconds and 20 exception seconds becomes 0.
@@ -1381,10 +1381,10 @@ Module CTMsgHostChromeModule
                         Dim reader = webCommand.ExecuteReader()
                         While reader.Read
                             Dim key As Double = Convert.ToDouble(reader.Item("date"))
-                            If goodseconds2.ContainsKey(key) Then
-                                goodseconds2(key) = goodseconds2(key) + Convert.ToDouble(reader.Item("SUM(seconds)"))
+                            If strictSeconds.ContainsKey(key) Then
+                                strictSeconds(key) = strictSeconds(key) + Convert.ToDouble(reader.Item("SUM(seconds)"))
                             Else
-                                goodseconds2(key) = Convert.ToDouble(reader.Item("SUM(seconds)"))
+                                strictSeconds(key) = Convert.ToDouble(reader.Item("SUM(seconds)"))
                             End If
                         End While
                         reader.Close()
@@ -1395,8 +1395,8 @@ Module CTMsgHostChromeModule
                         Dim reader = webCommand.ExecuteReader()
                         While reader.Read
                             Dim key As Double = Convert.ToDouble(reader.Item("date"))
-                            If goodseconds2.ContainsKey(key) Then
-                                goodseconds2(key) = goodseconds2(key) - Convert.ToDouble(reader.Item("SUM(seconds)"))
+                            If strictSeconds.ContainsKey(key) Then
+                                strictSeconds(key) = strictSeconds(key) - Convert.ToDouble(reader.Item("SUM(seconds)"))
                             End If
                         End While
                         reader.Close()
@@ -1422,16 +1422,16 @@ Module CTMsgHostChromeModule
                             Dim reader = New SQLiteCommand(mainCommand, dbHelper).ExecuteReader()
                             While reader.Read
                                 Dim key As Double = Convert.ToDouble(reader.Item("date"))
-                                If goodseconds2.ContainsKey(key) Then
-                                    goodseconds2(key) = goodseconds2(key) + Convert.ToDouble(reader.Item("SUM(seconds)"))
+                                If strictSeconds.ContainsKey(key) Then
+                                    strictSeconds(key) = strictSeconds(key) + Convert.ToDouble(reader.Item("SUM(seconds)"))
                                 Else
-                                    goodseconds2(key) = Convert.ToDouble(reader.Item("SUM(seconds)"))
+                                    strictSeconds(key) = Convert.ToDouble(reader.Item("SUM(seconds)"))
                                 End If
                             End While
                             reader.Close()
                         End If
                     Next
-                    For Each entry In goodseconds2
+                    For Each entry In strictSeconds
                         If goodseconds.ContainsKey(entry.Key) Then
                             goodseconds(entry.Key) = goodseconds(entry.Key) + entry.Value
                         Else
@@ -1628,7 +1628,7 @@ Module CTMsgHostChromeModule
     ''' <summary>
     ''' Writes a 32-bit length prefix, forced to little-endian, then the UTF-8 JSON bytes; this is
     ''' the framing of browser native messaging. The prefix counts bytes, not characters, so
-    ''' non-ASCII text is measured correctly. The stream is standard output despite its name.
+    ''' non-ASCII text is measured correctly.
     ''' </summary>
     Private Sub SendDataToBrowser()
         Try
@@ -1637,10 +1637,10 @@ Module CTMsgHostChromeModule
             If Not BitConverter.IsLittleEndian Then
                 Array.Reverse(stringLengthInBytes)
             End If
-            Using stdin As Stream = Console.OpenStandardOutput()
-                stdin.Write(stringLengthInBytes, 0, stringLengthInBytes.Length)
-                stdin.Write(messageBytes, 0, messageBytes.Length)
-                stdin.Flush()
+            Using stdout As Stream = Console.OpenStandardOutput()
+                stdout.Write(stringLengthInBytes, 0, stringLengthInBytes.Length)
+                stdout.Write(messageBytes, 0, messageBytes.Length)
+                stdout.Flush()
             End Using
         Catch ex As Exception
             WriteError(ex)
@@ -1657,14 +1657,14 @@ Module CTMsgHostChromeModule
     Private Sub WriteStatsToDatabase()
         Try
             If settings IsNot Nothing Then
-                Dim bk As Dictionary(Of String, List(Of String))
-                Dim st, stT, ssT, sstT As Dictionary(Of String, Integer)
+                Dim blockedBatch As Dictionary(Of String, List(Of String))
+                Dim statsBatch, statsTitleBatch, statsStrictBatch, statsTitleStrictBatch As Dictionary(Of String, Integer)
                 SyncLock statsLock
-                    bk = New Dictionary(Of String, List(Of String))(blocked)
-                    st = New Dictionary(Of String, Integer)(stats)
-                    stT = New Dictionary(Of String, Integer)(statsTitle)
-                    ssT = New Dictionary(Of String, Integer)(statsStrict)
-                    sstT = New Dictionary(Of String, Integer)(statsTitleStrict)
+                    blockedBatch = New Dictionary(Of String, List(Of String))(blocked)
+                    statsBatch = New Dictionary(Of String, Integer)(stats)
+                    statsTitleBatch = New Dictionary(Of String, Integer)(statsTitle)
+                    statsStrictBatch = New Dictionary(Of String, Integer)(statsStrict)
+                    statsTitleStrictBatch = New Dictionary(Of String, Integer)(statsTitleStrict)
                     blocked.Clear()
                     stats.Clear()
                     statsTitle.Clear()
@@ -1676,7 +1676,7 @@ Module CTMsgHostChromeModule
                 Dim currentTime As String = (dd.TotalSeconds - 60).ToString("F0")
                 ' Stored as it is, apostrophes included, as the usage queries look it up.
                 Dim currentUser As String = System.Environment.UserName
-                For Each kvp In bk
+                For Each kvp In blockedBatch
                     For Each item In kvp.Value
                         ' INSERT OR IGNORE skips a visit if the table rejects it as a duplicate
                         ' row. A "\\" in the key is turned back into "@" before storing.
@@ -1687,7 +1687,7 @@ Module CTMsgHostChromeModule
                         sqlCommand.ExecuteNonQuery()
                     Next
                 Next
-                For Each kvp In st
+                For Each kvp In statsBatch
                     ' The zero-second insert makes sure a row exists. The UPDATE then adds this
                     ' batch's seconds to every row with the same minute, key and user, so a second
                     ' flush in the same minute adds to the total instead of replacing it.
@@ -1705,7 +1705,7 @@ Module CTMsgHostChromeModule
                     sqlCommand.Parameters.Add(New SQLiteParameter("@user", currentUser))
                     sqlCommand.ExecuteNonQuery()
                 Next
-                For Each kvp In stT
+                For Each kvp In statsTitleBatch
                     Dim sqlCommand As New SQLiteCommand("INSERT OR IGNORE INTO statsTitle (date, title, seconds, user) values (@date, @title, @seconds, @user)", dbBrowser)
                     sqlCommand.Parameters.Add(New SQLiteParameter("@date", currentTime))
                     sqlCommand.Parameters.Add(New SQLiteParameter("@title", kvp.Key.Replace("\\", "@")))
@@ -1720,7 +1720,7 @@ Module CTMsgHostChromeModule
                     sqlCommand.Parameters.Add(New SQLiteParameter("@user", currentUser))
                     sqlCommand.ExecuteNonQuery()
                 Next
-                For Each kvp In ssT
+                For Each kvp In statsStrictBatch
                     Dim sqlCommand As New SQLiteCommand("INSERT OR IGNORE INTO statsStrict (date, domain, seconds, user) values (@date, @domain, @seconds, @user)", dbBrowser)
                     sqlCommand.Parameters.Add(New SQLiteParameter("@date", currentTime))
                     sqlCommand.Parameters.Add(New SQLiteParameter("@domain", kvp.Key.Replace("\\", "@")))
@@ -1735,7 +1735,7 @@ Module CTMsgHostChromeModule
                     sqlCommand.Parameters.Add(New SQLiteParameter("@user", currentUser))
                     sqlCommand.ExecuteNonQuery()
                 Next
-                For Each kvp In sstT
+                For Each kvp In statsTitleStrictBatch
                     Dim sqlCommand As New SQLiteCommand("INSERT OR IGNORE INTO statsTitleStrict (date, title, seconds, user) values (@date, @title, @seconds, @user)", dbBrowser)
                     sqlCommand.Parameters.Add(New SQLiteParameter("@date", currentTime))
                     sqlCommand.Parameters.Add(New SQLiteParameter("@title", kvp.Key.Replace("\\", "@")))

@@ -100,8 +100,7 @@ Module CTMsgHostChromeModule
     ''' </summary>
     Dim dbApp As New SQLiteConnection("Data Source=" & Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) & "\Cold Turkey\data-app.db;Version=3;")
     ''' <summary>
-    ''' Last raw message read from stdin. InlineAssignHelper assigns it inside the While condition
-    ''' of Main.
+    ''' Last raw message read from stdin by the loop in Main.
     ''' </summary>
     Dim input As String = ""
 
@@ -119,9 +118,9 @@ Module CTMsgHostChromeModule
         SendDataToBrowser()
         StartTimers()
 
-        ' As shown, Read always returns a string. The loop therefore only stops when an empty read
-        ' leads to EndGracefully, which ends the process.
-        While InlineAssignHelper(input, Read()) IsNot Nothing
+        ' The loop only stops when an empty read leads to EndGracefully, which ends the process.
+        Do
+            input = Read()
             ' Any exception while handling one message, such as a payload with no double quotes
             ' making Substring fail, is discarded. The loop simply goes on to the next message.
             Try
@@ -227,7 +226,7 @@ Module CTMsgHostChromeModule
                 End If
             Catch ex As Exception
             End Try
-        End While
+        Loop
     End Sub
 
     ''' <summary>
@@ -1864,15 +1863,6 @@ Module CTMsgHostChromeModule
         sb.Append("\"c, backslashes * 2)
         sb.Append(""""c)
         Return sb.ToString()
-    End Function
-
-    ''' <summary>
-    ''' Assigns value through ByRef and returns it, which lets the While condition in Main store the
-    ''' message and test it in one expression.
-    ''' </summary>
-    Private Function InlineAssignHelper(Of T)(ByRef target As T, value As T) As T
-        target = value
-        Return value
     End Function
 
     ''' <summary>

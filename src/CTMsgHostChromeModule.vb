@@ -369,7 +369,7 @@ Module CTMsgHostChromeModule
     ''' caller.
     ''' </summary>
     Private Function DeobfuscateString(ByVal obfuscated As String, ByVal key As Integer) As String
-        Dim pairs As String() = Enumerable.Range(0, obfuscated.Length \ 2).[Select](Function(i) obfuscated.Substring(i * 2, 2)).ToArray()
+        Dim pairs As String() = Enumerable.Range(0, obfuscated.Length \ 2).Select(Function(i) obfuscated.Substring(i * 2, 2)).ToArray()
         Dim bytes As New List(Of Byte)()
 
         For Each pair In pairs
@@ -377,9 +377,7 @@ Module CTMsgHostChromeModule
             bytes.Add(CByte(unshiftedValue))
         Next
 
-        Dim decodedString As String = Encoding.UTF8.GetString(bytes.ToArray())
-
-        Return decodedString
+        Return Encoding.UTF8.GetString(bytes.ToArray())
     End Function
 
     Private Sub LoadSettings()
@@ -520,8 +518,7 @@ Module CTMsgHostChromeModule
         Using sha256 As SHA256 = SHA256.Create()
             Dim inputBytes As Byte() = Encoding.UTF8.GetBytes(input)
             Dim hashBytes As Byte() = sha256.ComputeHash(inputBytes)
-            Dim hash As String = BitConverter.ToString(hashBytes).Replace("-", "").ToLowerInvariant()
-            Return hash
+            Return BitConverter.ToString(hashBytes).Replace("-", "").ToLowerInvariant()
         End Using
     End Function
 
@@ -899,7 +896,7 @@ Module CTMsgHostChromeModule
                                         ' and the next target is (floor(600 / 300) + 1) × 1500 =
                                         ' 4500. That gives breakLeft = -(4500 - 2400) = -2100 s,
                                         ' which is -35 minutes: work, with 35 minutes to go.
-                                        Dim nextWorkTarget As Double = ((Math.Floor((CDbl(totalBreaktime) / CDbl(breakReductionInt * 60))) + 1) * (breakLengthInt * 60))
+                                        Dim nextWorkTarget As Double = ((Math.Floor((totalBreaktime / (breakReductionInt * 60))) + 1) * (breakLengthInt * 60))
                                         breakLeft = -(nextWorkTarget - Math.Max(0, totalWorktime - totalBreaktime))
                                         breakLeft = Convert.ToInt32(Math.Floor((breakLeft / 60)))
                                     End If
@@ -1140,10 +1137,10 @@ Module CTMsgHostChromeModule
                                         If currentPhasePercentage >= breakPhasePercentage Then
                                             sitesReleased = True
                                             obj.PomodoroPeriodState = "break"
-                                            obj.PomodoroPeriodRemaining = (totalCycle - Convert.ToInt32(Math.Floor(elapsedMins Mod totalCycle))).ToString()
+                                            obj.PomodoroPeriodRemaining = (totalCycle - (elapsedMins Mod totalCycle)).ToString()
                                         Else
                                             obj.PomodoroPeriodState = "work"
-                                            obj.PomodoroPeriodRemaining = (totalCycle - totalBreak - Convert.ToInt32(Math.Floor(elapsedMins Mod totalCycle))).ToString()
+                                            obj.PomodoroPeriodRemaining = (totalCycle - totalBreak - (elapsedMins Mod totalCycle)).ToString()
                                         End If
                                     ElseIf relevantBreak = "none" Then
                                     Else
@@ -1230,8 +1227,8 @@ Module CTMsgHostChromeModule
                         ' block stays within 999000 bytes. This keeps the whole message under the
                         ' 1 MB limit browsers place on one native message. A block that does not
                         ' fit is skipped, and later smaller blocks may still be added.
-                        Dim stringSizeCurrent As Integer = System.Text.Encoding.UTF8.GetByteCount(JsonConvert.SerializeObject(bli))
-                        Dim stringSizeNextBlock As Integer = System.Text.Encoding.UTF8.GetByteCount(JsonConvert.SerializeObject(obj))
+                        Dim stringSizeCurrent As Integer = Encoding.UTF8.GetByteCount(JsonConvert.SerializeObject(bli))
+                        Dim stringSizeNextBlock As Integer = Encoding.UTF8.GetByteCount(JsonConvert.SerializeObject(obj))
                         If stringSizeCurrent + stringSizeNextBlock <= 999000 Then
                             bli.Blocks.Add(block.Key, obj)
                         End If
@@ -1573,7 +1570,7 @@ Module CTMsgHostChromeModule
             Dim currentSessionDuration As Integer = 0
 
             ' Sorted by minute so the gap checks compare neighbouring minutes.
-            Dim items = goodseconds.OrderBy(Function(x) CDbl(x.Key)).ToList()
+            Dim items = goodseconds.OrderBy(Function(x) x.Key).ToList()
             For i As Integer = 0 To items.Count - 1
                 Dim key As Double = items(i).Key
 
@@ -1670,9 +1667,7 @@ Module CTMsgHostChromeModule
                     statsStrict.Clear()
                     statsTitleStrict.Clear()
                 End SyncLock
-                Dim cd As DateTime = New Date(Now.Year, Now.Month, Now.Day, Now.Hour, Now.Minute, 0)
-                Dim dd As TimeSpan = cd.Subtract(New Date(1970, 1, 1))
-                Dim currentTime As String = (dd.TotalSeconds - 60).ToString("F0")
+                Dim currentTime As String = (New Date(Now.Year, Now.Month, Now.Day, Now.Hour, Now.Minute, 0).Subtract(New Date(1970, 1, 1)).TotalSeconds - 60).ToString("F0")
                 ' Stored as it is, apostrophes included, as the usage queries look it up.
                 Dim currentUser As String = System.Environment.UserName
                 For Each kvp In blockedBatch
